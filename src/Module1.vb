@@ -47,7 +47,9 @@ Module Module1
                 Shell(executepath, AppWinStyle.MinimizedFocus, False, -1)
             End If
 
-        Catch
+        Catch ex As Exception
+            Console.Error.WriteLine(ex.Message)
+            Environment.ExitCode = 1
         End Try
     End Sub
 

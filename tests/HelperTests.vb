@@ -1,8 +1,8 @@
 Public Class HelperTests
     Private Shared ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
 
-    'Starts the helper with mono from the repo root, as a user would, and returns what it prints
-    Private Shared Function Run(registry As String, ParamArray args As String()) As String
+    'Starts the helper with mono from the repo root, as a user would, checks its exit code and returns what it prints
+    Private Shared Function Run(exitCode As Integer, registry As String, ParamArray args As String()) As String
         Dim helper = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "iViewerHelper.exe")
         Dim info As New ProcessStartInfo("mono", """" & helper & """ " & String.Join(" ", args)) With {
             .WorkingDirectory = Root, .UseShellExecute = False, .RedirectStandardOutput = True}
@@ -10,7 +10,7 @@ Public Class HelperTests
         Using helperProcess = Process.Start(info)
             Dim output = helperProcess.StandardOutput.ReadToEnd()
             helperProcess.WaitForExit()
-            Assert.Equal(0, helperProcess.ExitCode)
+            Assert.Equal(exitCode, helperProcess.ExitCode)
             Return output
         End Using
     End Function
@@ -24,20 +24,20 @@ Public Class HelperTests
     Public Sub StartsTheViewerWithTheParentTag()
         Dim tagFile = Path.GetTempFileName()
         File.WriteAllText(tagFile, "PARENT-01" & vbLf & "not passed on" & vbLf)
-        Assert.Equal("tmap-viewer: PARENT-01" & vbLf, Run("stubs/registry", tagFile))
+        Assert.Equal("tmap-viewer: PARENT-01" & vbLf, Run(0, "stubs/registry", tagFile))
     End Sub
 
     <Fact>
-    Public Sub EndsQuietlyWhenNoViewerCanBeStarted()
+    Public Sub FailsWhenNoViewerCanBeStarted()
         Dim tagFile = Path.GetTempFileName()
         File.WriteAllText(tagFile, "PARENT-01")
         Dim registry = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
-        Assert.Equal("", Run("stubs/registry"))
-        Assert.Equal("", Run("stubs/registry", tagFile & ".missing"))
-        Assert.Equal("", Run(registry, tagFile)) '.tmap not registered
+        Assert.Equal("", Run(1, "stubs/registry"))
+        Assert.Equal("", Run(1, "stubs/registry", tagFile & ".missing"))
+        Assert.Equal("", Run(1, registry, tagFile)) '.tmap not registered
         WriteDefaultValue(registry, ".tmap", "tmapfile")
-        Assert.Equal("", Run(registry, tagFile)) 'no open command
+        Assert.Equal("", Run(1, registry, tagFile)) 'no open command
         WriteDefaultValue(registry, "tmapfile/shell/open/command", "")
-        Assert.Equal("", Run(registry, tagFile)) 'empty command
+        Assert.Equal("", Run(0, registry, tagFile)) 'empty command: the helper ends quietly
     End Sub
 End Class
