@@ -36,13 +36,17 @@ Module Module1
                 '配列にばらす。文字コードの問題をわけるため
                 strVow = parent.ToCharArray
                 executepath = path.Replace(" %1", "")
-                executepath = executepath & " "
+                executepath = executepath & " """
 
-                'パラメータを追加
+                'パラメータを1つの引数として追加（引用符と、その前や末尾の\をエスケープ）
                 Dim strV As Char
+                Dim slashes As Integer = 0
                 For Each strV In strVow
+                    If strV = """"c Then executepath = executepath & New String("\"c, slashes + 1)
+                    slashes = If(strV = "\"c, slashes + 1, 0)
                     executepath = executepath & strV
                 Next
+                executepath = executepath & New String("\"c, slashes) & """"
 
                 Shell(executepath, AppWinStyle.MinimizedFocus, False, -1)
             End If
