@@ -8,13 +8,9 @@ Module Module1
         Try
 
             Dim parent As String
-            Dim param As String
 
             'コマンドライン引数を配列で取得する
             Dim cmds As String() = Environment.GetCommandLineArgs()
-
-            '親タグを取得
-            param = Dir(cmds(1))
 
             '拡張子を関連付けている実行ファイルが存在するか調べる
             Dim path As String
