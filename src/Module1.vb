@@ -22,7 +22,7 @@ Module Module1
 
             path = FindAssociatedExecutableFile()
 
-            Dim strVow() As Char
+            Dim parentChars() As Char
             Dim executepath As String
 
             '本体実行
@@ -30,17 +30,17 @@ Module Module1
                 Exit Sub
             Else
                 '配列にばらす。文字コードの問題をわけるため
-                strVow = parent.ToCharArray
+                parentChars = parent.ToCharArray
                 executepath = path.Replace(" %1", "")
                 executepath = executepath & " """
 
                 'パラメータを1つの引数として追加（引用符と、その前や末尾の\をエスケープ）
-                Dim strV As Char
+                Dim parentChar As Char
                 Dim slashes As Integer = 0
-                For Each strV In strVow
-                    If strV = """"c Then executepath = executepath & New String("\"c, slashes + 1)
-                    slashes = If(strV = "\"c, slashes + 1, 0)
-                    executepath = executepath & strV
+                For Each parentChar In parentChars
+                    If parentChar = """"c Then executepath = executepath & New String("\"c, slashes + 1)
+                    slashes = If(parentChar = "\"c, slashes + 1, 0)
+                    executepath = executepath & parentChar
                 Next
                 executepath = executepath & New String("\"c, slashes) & """"
 
